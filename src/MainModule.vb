@@ -1032,7 +1032,7 @@ INVALIDCOMMANDLINE:
     Private Sub List(ByVal src As String, ByVal recursive As Boolean, ByVal detail As Boolean)
         Dim u As Uri = ParseUri(src)
         Dim wildcard As String = Nothing
-        If u.Segments(u.Segments.Length - 1).Contains("*") Then
+        If UriUtil.GetLastName(u).Contains("*") Then
             wildcard = UriUtil.GetLastName(u)
             u = UriUtil.GetParent(u)
         End If
@@ -1098,7 +1098,7 @@ eResep:
         Dim wildcard As String = Nothing
         ' Only the last path segment may carry '*'; it becomes the pattern and its parent is
         ' listed instead. '?' is not a wildcard for remote names.
-        If u.Segments(u.Segments.Length - 1).Contains("*") Then
+        If UriUtil.GetLastName(u).Contains("*") Then
             wildcard = UriUtil.GetLastName(u)
             u = UriUtil.GetParent(u)
         End If
@@ -1391,10 +1391,11 @@ eResep:
             u = UriUtil.GetParent(u)
         End If
 
-        ' Local destinations follow one rule: a trailing '\' means "into this existing directory",
-        ' and without it the path names the target itself. '/' is accepted as '\'.
-        If String.IsNullOrEmpty(dst) Then dst = ".\"
-        dst = dst.Replace("/"c, "\"c)
+        ' Local destinations follow one rule: a trailing separator means "into this existing
+        ' directory", and without it the path names the target itself. The alternative separator
+        ' ('/' on Windows) is accepted as the separator.
+        If String.IsNullOrEmpty(dst) Then dst = "." + Path.DirectorySeparatorChar
+        dst = dst.Replace(Path.AltDirectorySeparatorChar, Path.DirectorySeparatorChar)
         Dim ris() As ResourceInfo = pFs.GetInfoAndEntries(u)
         If ris(0).IsCollection = False Then
             '単体ファイルの場合
@@ -1402,18 +1403,18 @@ eResep:
 
             If Directory.Exists(dst) Then
                 'コレクションへのダウンロードの場合
-                '"\"で終わらないパスを指定した場合
-                If dst.EndsWith("\"c) = False Then Console.WriteLine("cannot put file on a collection.") : Exit Sub
+                '区切り文字で終わらないパスを指定した場合
+                If dst.EndsWith(Path.DirectorySeparatorChar) = False Then Console.WriteLine("cannot put file on a collection.") : Exit Sub
                 '同名のコレクションに置き換える
                 dst = InnerCombineLocalPath(dst, UriUtil.GetLastName(ris(0).Id.Uri))
                 If dst Is Nothing Then Console.WriteLine("invalid resource name.") : Exit Sub
             ElseIf File.Exists(dst) Then
                 'ファイルへのダウンロードの場合
-                '"\"を指定した場合
-                If dst.EndsWith("\"c) Then Console.WriteLine("no such directory") : Exit Sub
+                '区切り文字を指定した場合
+                If dst.EndsWith(Path.DirectorySeparatorChar) Then Console.WriteLine("no such directory") : Exit Sub
             Else
                 'リソースの無いパス
-                If dst.EndsWith("\"c) Then Console.WriteLine("no such directory") : Exit Sub
+                If dst.EndsWith(Path.DirectorySeparatorChar) Then Console.WriteLine("no such directory") : Exit Sub
             End If
 
             'ダウンロード
@@ -1427,7 +1428,7 @@ eResep:
 
                 'ディレクトリでない場合はファイルが作れない
                 If Directory.Exists(dst) = False Then Console.WriteLine("no such directory") : Exit Sub
-                If dst.EndsWith("\"c) = False Then Console.WriteLine("cannot get files on a director.('\' may be forgot)") : Exit Sub
+                If dst.EndsWith(Path.DirectorySeparatorChar) = False Then Console.WriteLine("cannot get files on a director.('\' may be forgot)") : Exit Sub
 
                 ' Files are fetched before sub-collections, both filtered by the same pattern;
                 ' sub-collections are fetched only with :r.
@@ -1457,16 +1458,16 @@ eResep:
 
                 If File.Exists(dst) Then Console.WriteLine("cannot get files into a file.") : Exit Sub
 
-                ' An existing directory given with '\' receives a new sub-folder named after the
-                ' collection. Without '\' the collection is merged into that directory after the
-                ' Integrate prompt.
+                ' An existing directory given with a trailing separator receives a new sub-folder
+                ' named after the collection. Without it the collection is merged into that
+                ' directory after the Integrate prompt.
                 If Directory.Exists(dst) Then
-                    '"\"を指定した場合
-                    If dst.EndsWith("\"c) Then
+                    '区切り文字を指定した場合
+                    If dst.EndsWith(Path.DirectorySeparatorChar) Then
                         dst = InnerCombineLocalPath(dst, UriUtil.GetLastName(ris(0).Id.Uri))
                         If dst Is Nothing Then Console.WriteLine("invalid resource name.") : Exit Sub
                     End If
-                ElseIf dst.EndsWith("\"c) Then
+                ElseIf dst.EndsWith(Path.DirectorySeparatorChar) Then
                     Console.WriteLine("no such directory")
                     Exit Sub
                 End If
