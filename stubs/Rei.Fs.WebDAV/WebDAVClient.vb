@@ -113,18 +113,18 @@ Public Class WebDAVClient : Inherits FsBase
       Return New ResourceId(u)
    End Function
 
-   Private Function Destination(ByVal source As ResourceId, ByVal parent As ResourceId, ByVal name As String) As Uri
+   Private Function DestinationUri(ByVal source As ResourceId, ByVal parent As ResourceId, ByVal name As String) As Uri
       Dim p As Uri = If(parent Is Nothing, UriUtil.GetParent(source.Uri), parent.Uri)
       Dim n As String = Uri.EscapeDataString(If(name, UriUtil.GetLastName(source.Uri)))
       Return New Uri(p, If(UriUtil.EndWithSlash(source.Uri), n + "/", n))
    End Function
 
    Public Overrides Sub Move(ByVal source As ResourceId, ByVal destination As ResourceId, ByVal name As String, ByVal overwrite As Boolean)
-      Send("MOVE", source.Uri, Me.Destination(source, destination, name), overwrite)
+      Send("MOVE", source.Uri, DestinationUri(source, destination, name), overwrite)
    End Sub
 
    Public Overrides Sub Copy(ByVal source As ResourceId, ByVal destination As ResourceId, ByVal name As String, ByVal overwrite As Boolean)
-      Send("COPY", source.Uri, Me.Destination(source, destination, name), overwrite)
+      Send("COPY", source.Uri, DestinationUri(source, destination, name), overwrite)
    End Sub
 
    Public Overrides Function OpenRead(ByVal id As ResourceId, ByVal offset As Long, ByVal length As Long) As Stream
