@@ -22,8 +22,7 @@ Public NotInheritable Class XmlSettingManager
    ''' the serializer is handed FsManager.FsTypes.
    ''' </summary>
    Public Shared Function LoadSetting(ByVal password As String) As WebDAVClientSetting
-      Dim product As String = DirectCast(System.Reflection.Assembly.GetExecutingAssembly.GetCustomAttributes(GetType(System.Reflection.AssemblyProductAttribute), False)(0), System.Reflection.AssemblyProductAttribute).Product
-      Dim settingpath As String = Path.Combine(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), product), "Setting.xml")
+      Dim settingpath As String = Path.Combine(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), My.Application.Info.ProductName), "Setting.xml")
       If Not File.Exists(settingpath) Then Return New WebDAVClientSetting
 
       Dim doc As New XmlDocument
