@@ -145,6 +145,17 @@ Public Class RemoteJobsTests : Implements IClassFixture(Of WebDAVServer)
    End Sub
 
    <Fact()> _
+   Public Sub DeleteManyInARowLeavesNoneBehind()
+      ' a collection is deleted only after each of its children, so one failed DELETE keeps it
+      Directory.CreateDirectory(Served("many"))
+      For i As Integer = 1 To 40
+         File.WriteAllText(Served("many", i.ToString + ".txt"), "m")
+      Next
+      Remote("set prompt off", "del many :r")
+      Assert.False(Directory.Exists(Served("many")))
+   End Sub
+
+   <Fact()> _
    Public Sub MkdirInCurrentAndGivenCollection()
       Remote("mkdir new1", "mkdir dir/new2")
       Assert.True(Directory.Exists(Served("new1")))

@@ -53,6 +53,8 @@ Public Class WebDAVClient : Inherits FsBase
          req.Headers("Destination") = destination.AbsoluteUri
          req.Headers("Overwrite") = If(overwrite, "T", "F")
       End If
+      ' with no length set, Mono writes the headers late and an early 204 closes the connection under them
+      req.ContentLength = 0
       GetResponse(req).Close()
    End Sub
 
