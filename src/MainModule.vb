@@ -127,6 +127,8 @@ Module MainModule
                 SyncLock pSyncObject
                     pRunning = True
                 End SyncLock
+                'The end of input ends the program as quit does
+                If line Is Nothing Then Disconnect() : Exit Do
             Else
                 'ファイルから読み込んだ場合は表示
                 Console.WriteLine(line)
@@ -260,7 +262,7 @@ Module MainModule
                         Del(words(2), words(1).Contains(":r "))
 
                     Case "mkdir"
-                        If words.Length > 3 Then GoTo INVALID
+                        If words.Length <> 3 Then GoTo INVALID
                         If pCurrentResourceInfo Is Nothing Then GoTo NOTCONNECTED
 
                         MkDir(words(2))
@@ -950,6 +952,7 @@ INVALIDCOMMANDLINE:
         Do Until pCancel
             Console.Write(message + "(Yes/No/Cancel)")
             Dim x As String = Console.ReadLine
+            If x Is Nothing Then pCancel = True 'The end of input cancels
             If String.IsNullOrEmpty(x) Then Continue Do
             x = x.Trim.ToLowerInvariant
             If x = "y" Then
@@ -975,6 +978,7 @@ INVALIDCOMMANDLINE:
         Do Until pCancel
             Console.Write(message + "(Retry/Ignore/Cancel)")
             Dim s As String = Console.ReadLine
+            If s Is Nothing Then pCancel = True 'The end of input cancels
             If String.IsNullOrEmpty(s) Then Continue Do
             s = s.Trim.ToLowerInvariant
             If s = "r" Then
@@ -1000,6 +1004,7 @@ INVALIDCOMMANDLINE:
         Do Until pCancel
             Console.Write(message + "(Yes/No)")
             Dim x As String = Console.ReadLine
+            If x Is Nothing Then pCancel = True 'The end of input cancels
             If String.IsNullOrEmpty(x) Then Continue Do
             x = x.Trim.ToLowerInvariant
             If x = "y" Then
@@ -1521,6 +1526,7 @@ eDirectory:
                         End If
                     End Try
                 Loop
+                If ris Is Nothing Then Exit Sub
             End If
 
             'すべてのファイルをコピー

@@ -15,6 +15,8 @@ Public NotInheritable Class SettingSupport
    Public Shared Function IsSameContents(ByVal object1 As Object, ByVal object2 As Object, ByVal includenonpublic As Boolean) As Boolean
       If Object.ReferenceEquals(object1, object2) Then Return True
       If Not IsSameType(object1, object2) Then Return False
+      ' Numbers and strings, such as collection items, hold no public fields, so they compare by value.
+      If object1.GetType.IsPrimitive OrElse TypeOf object1 Is String Then Return object1.Equals(object2)
       Dim bfs As BindingFlags
       bfs = BindingFlags.Instance Or BindingFlags.Public
       If includenonpublic Then bfs = bfs Or BindingFlags.NonPublic

@@ -94,9 +94,9 @@ Public Class LocalJobsTests
    End Sub
 
    <Fact()> _
-   Public Sub QuitAndExitEndWithCode0()
-      For Each cmd As String In New String() {"quit", "exit"}
-         Dim r As Runner.Result = Runner.Run("-n", cmd + vbLf)
+   Public Sub QuitExitAndEndOfInputEndWithCode0()
+      For Each input As String In New String() {"quit" + vbLf, "exit" + vbLf, ""}
+         Dim r As Runner.Result = Runner.Run("-n", input)
          Assert.Equal(0, r.ExitCode)
          Assert.Equal("CarotDAV>", r.Output)
       Next
@@ -115,6 +115,7 @@ Public Class LocalJobsTests
       Assert.True(SettingSupport.IsSameContents(a, b, True))
       b.ColumnIndexs = New Integer() {1, 3}
       Assert.False(SettingSupport.IsSameContents(a, b, True))
+      Assert.False(SettingSupport.IsSameContents(a, b, False))
       b.ColumnIndexs = New Integer() {1}
       Assert.False(SettingSupport.IsSameContents(a, b, False))
    End Sub

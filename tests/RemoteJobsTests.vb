@@ -186,5 +186,9 @@ Public Class RemoteJobsTests : Implements IClassFixture(Of WebDAVServer)
       Assert.True(File.Exists(Served("b.txt")))
       Assert.Equal("aaa", File.ReadAllText(Local("a.txt")))
       Assert.Equal("local", File.ReadAllText(Served("b.txt")))
+      ' the end of input at a prompt cancels the command and ends the program
+      r = Runner.Run("-n -o " + pUri, "del dir :r" + vbLf, pWork)
+      Assert.Equal(0, r.ExitCode)
+      Assert.True(File.Exists(Served("dir", "d.txt")))
    End Sub
 End Class

@@ -42,11 +42,11 @@ Public Module Runner
       If proxy IsNot Nothing Then psi.EnvironmentVariables("http_proxy") = proxy
       Using p As Process = Process.Start(psi)
          Dim err As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
+         Dim out As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
          p.StandardInput.Write(input)
          p.StandardInput.Close()
-         Dim out As String = p.StandardOutput.ReadToEnd()
-         If Not p.WaitForExit(60000) Then p.Kill()
-         Return New Result With {.ExitCode = p.ExitCode, .Output = out, .Error = err.Result}
+         If Not p.WaitForExit(20000) Then p.Kill() : p.WaitForExit()
+         Return New Result With {.ExitCode = p.ExitCode, .Output = out.Result, .Error = err.Result}
       End Using
    End Function
 End Module
