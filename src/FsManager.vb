@@ -28,7 +28,6 @@ Public NotInheritable Class FsManager
       Dim dllfolder As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly.Location)
       Dim dlls() As String = System.IO.Directory.GetFiles(dllfolder, "*.dll")
       Dim baset As Type = GetType(ConnectionSettingBase)
-      Dim typenames As New List(Of String)
 
       Dim selfasm As Assembly = System.Reflection.Assembly.GetExecutingAssembly
       Dim oempty(-1) As Type
@@ -36,19 +35,16 @@ Public NotInheritable Class FsManager
       Dim pi As System.Reflection.PropertyInfo
       ' Required TryCreate signature is (Uri, ByRef ConnectionSettingBase), and the return type
       ' is checked as Boolean below.
-      Dim tocht() As Type = New Type() {GetType(System.Uri), GetType(ConnectionSettingBase).MakeByRefType}
-      Dim eInfo() As Type = New Type() {}
+      Dim trycreatetypes() As Type = New Type() {GetType(System.Uri), GetType(ConnectionSettingBase).MakeByRefType}
 
-      Dim Assembly As Assembly
-      Assembly = System.Reflection.Assembly.GetAssembly(GetType(Rei.Fs.FsBase))
-      pFsBaseDllPath = Assembly.Location
+      pFsBaseDllPath = GetType(Rei.Fs.FsBase).Assembly.Location
 
       ' Loading by reference name registers these types before any copy the folder scan finds.
       For Each a As System.Reflection.AssemblyName In selfasm.GetReferencedAssemblies
          Try
             If Not a.FullName.StartsWith("Rei.Fs.") Then Continue For
-            Dim wa As Assembly = System.Reflection.Assembly.Load(a)
-            For Each ty As Type In wa.GetTypes
+            Dim refasm As Assembly = System.Reflection.Assembly.Load(a)
+            For Each ty As Type In refasm.GetTypes
                If Not ty.IsClass Then Continue For
                If Not ty.IsPublic Then Continue For
                If ty.IsAbstract Then Continue For
@@ -64,13 +60,13 @@ Public NotInheritable Class FsManager
                ' collections in step and stops Dictionary.Add from throwing on a duplicate key.
                If pFsTypeList.Contains(ty) Then Continue For
                pFsTypeList.Add(ty)
-               pFsTypeDllNameDic.Add(ty, wa.Location)
+               pFsTypeDllNameDic.Add(ty, refasm.Location)
                Dim pair As TypeNamePair
                pair.Type = ty
                pair.Name = tn
                pFsNameTypeList.Add(pair)
 
-               Dim mi As Reflection.MethodInfo = ty.GetMethod("TryCreate", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public, Nothing, tocht, Nothing)
+               Dim mi As Reflection.MethodInfo = ty.GetMethod("TryCreate", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public, Nothing, trycreatetypes, Nothing)
                If mi IsNot Nothing AndAlso mi.ReturnType Is GetType(Boolean) Then
                   pTryCreateMethodInfos.Add(mi)
                End If
@@ -100,7 +96,7 @@ Public NotInheritable Class FsManager
                pair.Name = tn
                pFsNameTypeList.Add(pair)
 
-               Dim mi As Reflection.MethodInfo = ty.GetMethod("TryCreate", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public, Nothing, tocht, Nothing)
+               Dim mi As Reflection.MethodInfo = ty.GetMethod("TryCreate", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public, Nothing, trycreatetypes, Nothing)
                If mi IsNot Nothing AndAlso mi.ReturnType Is GetType(Boolean) Then
                   pTryCreateMethodInfos.Add(mi)
                End If
