@@ -784,9 +784,9 @@ INVALIDCOMMANDLINE:
             ' the buffers are swapped, BeginRead fills the other one, and Write consumes the chunk
             ' just read. The swap must come before BeginRead, otherwise the pending read would
             ' overwrite data not yet written.
-            Dim template As Byte() = buffer
+            Dim swap As Byte() = buffer
             buffer = buffer2
-            buffer2 = template
+            buffer2 = swap
             iar = rst.BeginRead(buffer, 0, buffer.Length, Nothing, Nothing)
             wst.Write(buffer2, 0, readbyte)
             n += readbyte
@@ -1070,8 +1070,8 @@ INVALIDCOMMANDLINE:
     ''' </summary>
     Private Sub InnerListCollection(ByVal ri As ResourceInfo, ByVal detail As Boolean, ByVal tab As Integer)
 ' GetEntries returns only the children, unlike GetInfoAndEntries, so this loop starts at 0. Retry
-' jumps back to eResep and lists again.
-eResep:
+' jumps back to eEntries and lists again.
+eEntries:
         Dim ris() As ResourceInfo
         Try
             ris = pFs.GetEntries(ri.Id)
@@ -1079,7 +1079,7 @@ eResep:
             If pSet_Exception Then
                 Console.Error.WriteLine(ex.ToString)
             End If
-            If InnerPromptRIC("cannot get property.") Then GoTo eResep
+            If InnerPromptRIC("cannot get property.") Then GoTo eEntries
             Exit Sub
         End Try
 
@@ -1267,16 +1267,16 @@ eResep:
             Exit Sub
         End Try
 
-        Dim dsturi As ResourceId
+        Dim dstid As ResourceId
         ' Destination forms: a path ending in '/' means into that existing collection under the
         ' source's name (targetname Nothing). A path containing '/' means its parent collection
         ' plus a new last name. A bare name is passed with no destination collection.
         If dst.EndsWith("/") Then
             '"/"で終わるならコレクションを指していると仮定する
-            Dim dsturi2 As Uri = ParseUri(dst)
+            Dim dsturi As Uri = ParseUri(dst)
             Dim dri As ResourceInfo
             Try
-                dri = pFs.GetInfo(dsturi2)
+                dri = pFs.GetInfo(dsturi)
             Catch ex As RemoteResourceNotFoundException
                 If pSet_Exception Then
                     Console.Error.WriteLine(ex.ToString)
@@ -1288,13 +1288,13 @@ eResep:
                 Console.WriteLine("cannot move files in to the file")
                 Exit Sub
             End If
-            dsturi = dri.Id
+            dstid = dri.Id
             targetname = Nothing
         ElseIf dst.Contains("/") Then
-            Dim dsturi2 As Uri = ParseUri(dst)
+            Dim dsturi As Uri = ParseUri(dst)
             Dim dri As ResourceInfo
             Try
-                dri = pFs.GetInfo(UriUtil.GetParent(dsturi2))
+                dri = pFs.GetInfo(UriUtil.GetParent(dsturi))
             Catch ex As RemoteResourceNotFoundException
                 If pSet_Exception Then
                     Console.Error.WriteLine(ex.ToString)
@@ -1306,13 +1306,13 @@ eResep:
                 Console.WriteLine("cannot move files in to the file")
                 Exit Sub
             End If
-            dsturi = dri.Id
-            targetname = UriUtil.GetLastName(dsturi2)
+            dstid = dri.Id
+            targetname = UriUtil.GetLastName(dsturi)
         Else
-            dsturi = Nothing
+            dstid = Nothing
             targetname = dst
         End If
-        pFs.Move(sri.Id, dsturi, targetname, overwrite)
+        pFs.Move(sri.Id, dstid, targetname, overwrite)
     End Sub
 
     ''' <summary>
@@ -1332,14 +1332,14 @@ eResep:
             Exit Sub
         End Try
 
-        Dim dsturi As ResourceId
+        Dim dstid As ResourceId
         ' Uses the same destination rules as Move.
         If dst.EndsWith("/") Then
             '"/"で終わるならコレクションを指していると仮定する
-            Dim dsturi2 As Uri = ParseUri(dst)
+            Dim dsturi As Uri = ParseUri(dst)
             Dim dri As ResourceInfo
             Try
-                dri = pFs.GetInfo(dsturi2)
+                dri = pFs.GetInfo(dsturi)
             Catch ex As RemoteResourceNotFoundException
                 If pSet_Exception Then
                     Console.Error.WriteLine(ex.ToString)
@@ -1351,13 +1351,13 @@ eResep:
                 Console.WriteLine("cannot copy files in to the file")
                 Exit Sub
             End If
-            dsturi = dri.Id
+            dstid = dri.Id
             targetname = Nothing
         ElseIf dst.Contains("/") Then
-            Dim dsturi2 As Uri = ParseUri(dst)
+            Dim dsturi As Uri = ParseUri(dst)
             Dim dri As ResourceInfo
             Try
-                dri = pFs.GetInfo(UriUtil.GetParent(dsturi2))
+                dri = pFs.GetInfo(UriUtil.GetParent(dsturi))
             Catch ex As RemoteResourceNotFoundException
                 If pSet_Exception Then
                     Console.Error.WriteLine(ex.ToString)
@@ -1369,13 +1369,13 @@ eResep:
                 Console.WriteLine("cannot copy files in to the file")
                 Exit Sub
             End If
-            dsturi = dri.Id
-            targetname = UriUtil.GetLastName(dsturi2)
+            dstid = dri.Id
+            targetname = UriUtil.GetLastName(dsturi)
         Else
-            dsturi = Nothing
+            dstid = Nothing
             targetname = dst
         End If
-        pFs.Copy(sri.Id, dsturi, targetname, overwrite)
+        pFs.Copy(sri.Id, dstid, targetname, overwrite)
     End Sub
 
 #End Region
@@ -1810,14 +1810,14 @@ eFile:
     ''' <summary>
     ''' コレクションをアップロードする
     ''' </summary>
-    ''' <param name="srcfi">アップロード対象コレクション</param>
+    ''' <param name="srcdi">アップロード対象コレクション</param>
     ''' <param name="destpid">アップロード先コレクションID</param>
     ''' <param name="name">コレクション名</param>
     ''' <param name="recursive">再帰的にアップロードするかどうか</param>
-    Private Sub InnerPutCollection(ByVal srcfi As DirectoryInfo, ByVal destpid As ResourceId, ByVal name As String, ByVal recursive As Boolean)
+    Private Sub InnerPutCollection(ByVal srcdi As DirectoryInfo, ByVal destpid As ResourceId, ByVal name As String, ByVal recursive As Boolean)
 eDirectory:
         Try
-            InnerShowPropLocal(srcfi)
+            InnerShowPropLocal(srcdi)
 
             'コレクションの作成
             Dim currentCollectionId As ResourceId = Nothing
@@ -1872,10 +1872,10 @@ eDirectory:
             End If
 
             'すべてのエントリを取得
-            Dim localentris() As FileSystemInfo = srcfi.GetFileSystemInfos()
+            Dim localentris() As FileSystemInfo = srcdi.GetFileSystemInfos()
             Do
                 Try
-                    localentris = srcfi.GetFileSystemInfos()
+                    localentris = srcdi.GetFileSystemInfos()
                     Exit Do
                 Catch ex As Exception
                     If pSet_Exception Then
@@ -1908,7 +1908,7 @@ eDirectory:
 
             ' Applied only after all entries are uploaded. -1 is the same "no attributes" value
             ' that InnerSetProperties uses.
-            InnerSetProperties(currentCollectionId, New ResourceProperties(srcfi.LastWriteTime, srcfi.CreationTime, srcfi.LastAccessTime, -1))
+            InnerSetProperties(currentCollectionId, New ResourceProperties(srcdi.LastWriteTime, srcdi.CreationTime, srcdi.LastAccessTime, -1))
 
         Catch ex As Exception
             Console.Error.WriteLine(ex.ToString)
@@ -1924,8 +1924,8 @@ eDirectory:
     ''' リモートファイルのアップロード処理
     ''' </summary>
     ''' <param name="srcfi">対象ローカルファイル情報</param>
-    ''' <param name="destpuri">転送先URI</param>
-    Private Sub InnerPutFile(ByVal srcfi As FileInfo, ByVal destpuri As ResourceId, ByVal dstname As String)
+    ''' <param name="destpid">転送先コレクションID</param>
+    Private Sub InnerPutFile(ByVal srcfi As FileInfo, ByVal destpid As ResourceId, ByVal dstname As String)
 eStart:
         Try
 
@@ -1934,7 +1934,7 @@ eStart:
             '既に存在するか確認
             If pSet_Prompt Then
                 Try
-                    Dim ri As ResourceInfo = pFs.GetInfo(destpuri, dstname)
+                    Dim ri As ResourceInfo = pFs.GetInfo(destpid, dstname)
                     If InnerPromptYNC("File already exists. Overwrite?") = False Then
                         Exit Sub
                     End If
@@ -1945,37 +1945,37 @@ eStart:
             Dim entryprop As New ResourceProperties(srcfi.LastWriteTime, srcfi.CreationTime, srcfi.LastAccessTime, -1)
 eFile:
             Try
-                Dim destri As ResourceId
+                Dim destid As ResourceId
                 Dim n As Long = srcfi.Length
                 Dim starttime As Date = DateTime.Now
 
-                Using rfs As Stream = File.OpenRead(srcfi.FullName)
-                    Dim lfs As Stream = pFs.OpenWrite(destpuri, dstname, n, entryprop)
+                Using lfs As Stream = File.OpenRead(srcfi.FullName)
+                    Dim rfs As Stream = pFs.OpenWrite(destpid, dstname, n, entryprop)
                     ' Uses the same close rule as InnerGetFile. The write stream is closed first,
                     ' then handed to CloseWrite, which returns either a ResourceInfo or a
                     ' ResourceId for the new file.
                     Dim bCatched As Boolean = True
                     Try
-                        InnerTransfer(rfs, lfs, n, starttime)
+                        InnerTransfer(lfs, rfs, n, starttime)
                         bCatched = False
                     Finally
                         Try
-                            lfs.Close()
+                            rfs.Close()
                         Catch When bCatched
                         End Try
                     End Try
 
-                    Dim closeret As ReturnedInfo = pFs.CloseWrite(lfs)
+                    Dim closeret As ReturnedInfo = pFs.CloseWrite(rfs)
                     Dim ri As ResourceInfo = TryCast(closeret, ResourceInfo)
                     If ri Is Nothing Then
-                        destri = TryCast(closeret, ResourceId)
+                        destid = TryCast(closeret, ResourceId)
                     Else
-                        destri = ri.Id
+                        destid = ri.Id
                     End If
                 End Using
 
                 If entryprop.NeedUpdate Then
-                    InnerSetProperties(destri, entryprop)
+                    InnerSetProperties(destid, entryprop)
                 End If
 
                 Exit Sub
