@@ -561,7 +561,7 @@ INVALIDCOMMANDLINE:
         Dim words As New List(Of String)
         Dim pos As Integer = 0
         While pos < line.Length
-            If line.Chars(pos) = " "c OrElse CStr(line.Chars(pos)) = vbTab Then
+            If line.Chars(pos) = " "c OrElse line.Chars(pos) = vbTab Then
                 pos += 1
             ElseIf line.Chars(pos) = """"c Then
                 pos += 1
@@ -580,7 +580,7 @@ INVALIDCOMMANDLINE:
             Else
                 Dim i As Integer = pos + 1
                 While i < line.Length
-                    If line.Chars(i) = " "c OrElse CStr(line.Chars(i)) = vbTab Then Exit While
+                    If line.Chars(i) = " "c OrElse line.Chars(i) = vbTab Then Exit While
                     i += 1
                 End While
                 words.Add(line.Substring(pos, i - pos))
@@ -731,7 +731,7 @@ INVALIDCOMMANDLINE:
                     If secondscount = 0 Then
                         Console.WriteLine(msg + "---------")
                     Else
-                        Dim speed As Double = CDbl(n) / secondscount
+                        Dim speed As Double = n / secondscount
                         ' At 2^50 B/s or more the value would not fit the column, so dashes are
                         ' printed instead.
                         If speed >= 1125899906842624.0 Then
