@@ -70,7 +70,6 @@ Public Class WebDAVClientSetting
       AutoColumnWidth = True
       Group = GroupType.None
       LastConnectionSetting = ""
-      ' 1024 * 1024 = 1048576.
       MaxFaviconSize = 1024 * 1024
       VersionCheckEnabled = True
       ServerIP = "127.0.0.1"
